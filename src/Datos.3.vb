@@ -383,7 +383,7 @@ Partial Public Module Datos
                             If .Connection.State <> ConnectionState.Open Then AbrirConexión(.Connection)
 
                             .CommandType = CommandType.StoredProcedure
-                            .CommandText = "sp_hepserver"
+                            .CommandText = "sp_helpserver"
 
                         End With
                         sqlDa.Fill(dtServerName)

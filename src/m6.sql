@@ -1,0 +1,2 @@
+-- Schema of the m6 database (e.g. "Ventas_m6"): the tables, procedures and functions that
+-- Dralefen.Datos calls, with a new database's base rows. Plain T-SQL in batches split by GO.
