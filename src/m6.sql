@@ -127,3 +127,121 @@ BEGIN
     INSERT m6UserPortal (SPID, m6UserPortal) VALUES (@@SPID, @m6UserPortal)
 END
 GO
+
+-- Screens: controls, their actions, options, actions, multiforms and dashboards -------------
+
+CREATE TABLE m6Controls (auControl int IDENTITY(1,1) PRIMARY KEY, idTipoControl varchar(50) NOT NULL, idLabel int NOT NULL)
+CREATE TABLE m6Forms_Controls (idForm int NOT NULL, idControl int NOT NULL, Orden int NOT NULL DEFAULT 0, Columna int NOT NULL DEFAULT 0,
+    Código bit NOT NULL DEFAULT 0, Obligatorio bit NOT NULL DEFAULT 0, Visible bit NOT NULL DEFAULT 1, Enabled bit NOT NULL DEFAULT 1,
+    LogChange bit NOT NULL DEFAULT 0, NewLine bit NOT NULL DEFAULT 0, SoloAlta bit NOT NULL DEFAULT 0, VarSet bit NOT NULL DEFAULT 0,
+    Tamaño int NOT NULL DEFAULT 0, Parámetros nvarchar(max), Defecto nvarchar(255), LinkDB varchar(128), idFormD int, idImagen int,
+    CSSColumns varchar(100), CSSControl varchar(100), ToolTip nvarchar(255), PRIMARY KEY (idForm, idControl))
+-- A profile's or a model's override of a control's Visible, Enabled or Obligatorio (NULL keeps it).
+CREATE TABLE m6Controls_Perfiles (idControl int NOT NULL, idPerfil varchar(5) NOT NULL, Visible bit, Enabled bit, Obligatorio bit, PRIMARY KEY (idControl, idPerfil))
+CREATE TABLE m6Controls_Modelos (idControl int NOT NULL, idModelo varchar(128) NOT NULL, Visible bit, Enabled bit, Obligatorio bit, PRIMARY KEY (idControl, idModelo))
+-- The checks a user sets: a mandatory or a hidden control of a form.
+CREATE TABLE m6FormControls_ObligatorioNoVisible (idForm int NOT NULL, idControl int NOT NULL, Obligatorio bit NOT NULL, NoVisible bit NOT NULL, PRIMARY KEY (idForm, idControl))
+CREATE TABLE m6Forms_Controls_Acciones (idForm int NOT NULL, idControl int NOT NULL, idAcción varchar(50) NOT NULL, Evento varchar(50) NOT NULL,
+    ObjetoDB varchar(128), PRIMARY KEY (idForm, idControl, idAcción, Evento))
+CREATE TABLE m6Forms_Opciones (idForm int NOT NULL, idOpción int NOT NULL, Orden int NOT NULL DEFAULT 0, Defecto bit NOT NULL DEFAULT 0, PRIMARY KEY (idForm, idOpción))
+CREATE TABLE m6Forms_Acciones (idForm int NOT NULL, idAcción varchar(50) NOT NULL, idLabel int NOT NULL, Orden int NOT NULL DEFAULT 0, idImagen int,
+    ToolTip nvarchar(255), Final int NOT NULL DEFAULT 0, FormLink int NOT NULL DEFAULT 0, ObjetoDB varchar(128), ObjetoDBFinal varchar(128),
+    EnabledSel bit NOT NULL DEFAULT 1, EnabledUpd bit NOT NULL DEFAULT 1, EnabledIns bit NOT NULL DEFAULT 1, m6LoginAcción int,
+    m6LoginUserID varchar(128), m6LoginUserPassword varchar(128), m6LoginUserMail varchar(255), m6LoginActivo varchar(10), PRIMARY KEY (idForm, idAcción))
+CREATE TABLE m6Multiforms (idMultiform int NOT NULL, idForm int NOT NULL, Fila int NOT NULL DEFAULT 0, Columna int NOT NULL DEFAULT 0,
+    Filas int NOT NULL DEFAULT 1, Columnas int NOT NULL DEFAULT 1, VSplit bit NOT NULL DEFAULT 0, HSplit bit NOT NULL DEFAULT 0, PRIMARY KEY (idMultiform, idForm))
+CREATE TABLE m6Paneles (idForm int NOT NULL, idPanel int NOT NULL, idLabel int NOT NULL, Fila int NOT NULL DEFAULT 0, Columna int NOT NULL DEFAULT 0,
+    Filas int NOT NULL DEFAULT 1, Columnas int NOT NULL DEFAULT 1, PRIMARY KEY (idForm, idPanel))
+GO
+-- A control's label.
+CREATE FUNCTION dbo.m6FControl(@idControl int, @Idioma int) RETURNS nvarchar(255) AS
+BEGIN
+    RETURN (SELECT dbo.m6FLabel(idLabel, @Idioma) FROM m6Controls WHERE auControl = @idControl)
+END
+GO
+-- A profile's override of a control's property, else the value given.
+CREATE FUNCTION dbo.m6ControlPerfil(@idControl int, @Perfil varchar(5), @Propiedad varchar(20), @Valor bit) RETURNS bit AS
+BEGIN
+    RETURN (ISNULL((SELECT CASE @Propiedad WHEN 'Visible' THEN Visible WHEN 'Enabled' THEN Enabled WHEN 'Obligatorio' THEN Obligatorio END
+                    FROM m6Controls_Perfiles WHERE idControl = @idControl AND idPerfil = @Perfil), @Valor))
+END
+GO
+-- A model's override of a control's property, else the value given.
+CREATE FUNCTION dbo.m6ControlModelo(@idControl int, @Modelo varchar(128), @Propiedad varchar(20), @Valor bit) RETURNS bit AS
+BEGIN
+    RETURN (ISNULL((SELECT CASE @Propiedad WHEN 'Visible' THEN Visible WHEN 'Enabled' THEN Enabled WHEN 'Obligatorio' THEN Obligatorio END
+                    FROM m6Controls_Modelos WHERE idControl = @idControl AND idModelo = @Modelo), @Valor))
+END
+GO
+-- The user's checks: a hidden control reads not visible, a mandatory one mandatory; else the value given.
+CREATE FUNCTION dbo.m6FormControlObligatorioNoVisible(@Form int, @idControl int, @Propiedad varchar(20), @Valor bit) RETURNS bit AS
+BEGIN
+    RETURN (CASE
+        WHEN @Propiedad = 'Visible' AND EXISTS (SELECT * FROM m6FormControls_ObligatorioNoVisible WHERE idForm = @Form AND idControl = @idControl AND NoVisible = 1) THEN 0
+        WHEN @Propiedad = 'Obligatorio' AND EXISTS (SELECT * FROM m6FormControls_ObligatorioNoVisible WHERE idForm = @Form AND idControl = @idControl AND Obligatorio = 1) THEN 1
+        ELSE @Valor END)
+END
+GO
+CREATE PROCEDURE m6Form_Datos @Form int, @m6Idioma int AS
+    SELECT idTipoForm AS Tipo, dbo.m6FLabel(idLabel, @m6Idioma) AS Título FROM m6Forms WHERE auForm = @Form
+GO
+CREATE PROCEDURE m6Form_Controls @Form int, @m6Idioma int, @m6Perfil varchar(5), @m6Modelo varchar(128) AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT FC.idControl, dbo.m6FControl(FC.idControl, @m6Idioma) AS Label, C.idTipoControl AS m6Control, FC.Orden, FC.Columna, FC.Código,
+        dbo.m6FormControlObligatorioNoVisible(FC.idForm, FC.idControl, 'Obligatorio',
+            dbo.m6ControlModelo(FC.idControl, @m6Modelo, 'Obligatorio', dbo.m6ControlPerfil(FC.idControl, @m6Perfil, 'Obligatorio', FC.Obligatorio))) AS Obligatorio,
+        dbo.m6FormControlObligatorioNoVisible(FC.idForm, FC.idControl, 'Visible',
+            dbo.m6ControlModelo(FC.idControl, @m6Modelo, 'Visible', dbo.m6ControlPerfil(FC.idControl, @m6Perfil, 'Visible', FC.Visible))) AS Visible,
+        dbo.m6ControlModelo(FC.idControl, @m6Modelo, 'Enabled', dbo.m6ControlPerfil(FC.idControl, @m6Perfil, 'Enabled', FC.Enabled)) AS Enabled,
+        FC.LogChange, FC.NewLine, FC.SoloAlta, FC.VarSet, FC.Tamaño, FC.Parámetros, FC.Defecto, FC.LinkDB, FC.idFormD, Pic.Picture AS Imagen,
+        FC.CSSColumns, FC.CSSControl, FC.ToolTip
+    FROM m6Forms_Controls FC
+        INNER JOIN m6Controls C ON FC.idControl = C.auControl
+        LEFT JOIN m6Pictures Pic ON FC.idImagen = Pic.auPicture
+    WHERE FC.idForm = @Form
+    ORDER BY FC.Orden
+END
+GO
+CREATE PROCEDURE m6Form_Controls_Acciones @Form int, @Control int, @m6Perfil varchar(5) AS
+    SELECT idAcción, Evento, ObjetoDB FROM m6Forms_Controls_Acciones WHERE idForm = @Form AND idControl = @Control
+GO
+-- The form's options, but those its profile or model marks Visible = 2.
+CREATE PROCEDURE m6Form_Opciones @Form int, @m6Idioma int, @m6Perfil varchar(5), @m6Modelo varchar(128) AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT O.auOpción, O.idForm, dbo.m6FLabel(O.idLabel, @m6Idioma) AS Descripción, F.idTipoForm, FO.Defecto, O.VarVisible, Pic.Picture AS Imagen, O.SP
+    FROM m6Forms_Opciones FO
+        INNER JOIN m6Opciones O ON FO.idOpción = O.auOpción
+        INNER JOIN m6Forms F ON O.idForm = F.auForm
+        LEFT JOIN m6Pictures Pic ON O.idImagen = Pic.auPicture
+    WHERE FO.idForm = @Form
+        AND O.auOpción NOT IN (SELECT idOpción FROM m6Opciones_Perfiles WHERE idPerfil = @m6Perfil AND Visible = 2)
+        AND O.auOpción NOT IN (SELECT idOpción FROM m6Opciones_Modelos WHERE idModelo = @m6Modelo AND Visible = 2)
+    ORDER BY FO.Orden
+END
+GO
+CREATE PROCEDURE m6Form_Acciones @Form int, @m6Idioma int, @m6Perfil varchar(5), @m6Modelo varchar(128) AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT A.idAcción, dbo.m6FLabel(A.idLabel, @m6Idioma) AS Descripción, Pic.Picture AS Image, A.ToolTip, A.Final, A.FormLink, A.ObjetoDB,
+        A.ObjetoDBFinal, A.EnabledSel, A.EnabledUpd, A.EnabledIns, A.m6LoginAcción, A.m6LoginUserID, A.m6LoginUserPassword, A.m6LoginUserMail, A.m6LoginActivo
+    FROM m6Forms_Acciones A
+        LEFT JOIN m6Pictures Pic ON A.idImagen = Pic.auPicture
+    WHERE A.idForm = @Form
+    ORDER BY A.Orden
+END
+GO
+CREATE PROCEDURE m6Multiform_Forms @Form int, @m6Idioma int AS
+    SELECT M.idForm, dbo.m6FLabel(F.idLabel, @m6Idioma) AS Label, F.idTipoForm, M.Fila, M.Columna, M.Filas, M.Columnas, M.VSplit, M.HSplit
+    FROM m6Multiforms M INNER JOIN m6Forms F ON M.idForm = F.auForm
+    WHERE M.idMultiform = @Form
+    ORDER BY M.Fila, M.Columna
+GO
+CREATE PROCEDURE m6Dashboard_Panels @Form int, @m6Idioma int AS
+    SELECT idPanel, dbo.m6FLabel(idLabel, @m6Idioma) AS Label, Fila, Columna, Filas, Columnas FROM m6Paneles WHERE idForm = @Form ORDER BY Fila, Columna
+GO
+-- The user's saved filters of a form.
+CREATE PROCEDURE m6Perfil_Opciones_Usuario @Perfil varchar(5), @Usuario varchar(50), @Form int AS
+    SELECT Nombre, Filtro FROM m6Usuarios_Perfiles_Entorno WHERE idPerfil = @Perfil AND idUsuario = @Usuario AND idForm = @Form ORDER BY Nombre
+GO
