@@ -245,3 +245,103 @@ GO
 CREATE PROCEDURE m6Perfil_Opciones_Usuario @Perfil varchar(5), @Usuario varchar(50), @Form int AS
     SELECT Nombre, Filtro FROM m6Usuarios_Perfiles_Entorno WHERE idPerfil = @Perfil AND idUsuario = @Usuario AND idForm = @Form ORDER BY Nombre
 GO
+
+-- Saved filters, last and top record, locks ------------------------------------------------
+
+CREATE TABLE m6LastTop (auLastTop int IDENTITY(1,1) PRIMARY KEY, idPerfil varchar(5) NOT NULL, idUsuario varchar(50) NOT NULL, idForm int NOT NULL,
+    Código varchar(128) NOT NULL, Fecha datetime NOT NULL DEFAULT (GETDATE()))
+CREATE TABLE m6Locks (Clave varchar(20) NOT NULL, Código varchar(128) NOT NULL, m6User varchar(50) NOT NULL, Fecha datetime NOT NULL, PRIMARY KEY (Clave, Código))
+GO
+-- Saves a named filter, replacing the one of the same name.
+CREATE PROCEDURE m6GrabarPerfilOpcionesUsuario @Perfil varchar(5), @Usuario varchar(50), @Form int, @Nombre nvarchar(100), @Filtro nvarchar(max) AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT * FROM m6Usuarios_Perfiles_Entorno WHERE idUsuario = @Usuario AND idPerfil = @Perfil AND idForm = @Form AND Nombre = @Nombre)
+        UPDATE m6Usuarios_Perfiles_Entorno SET Filtro = @Filtro WHERE idUsuario = @Usuario AND idPerfil = @Perfil AND idForm = @Form AND Nombre = @Nombre
+    ELSE
+        INSERT m6Usuarios_Perfiles_Entorno (idUsuario, idPerfil, idForm, Nombre, Filtro) VALUES (@Usuario, @Perfil, @Form, @Nombre, @Filtro)
+END
+GO
+CREATE PROCEDURE m6BorrarPerfilOpcionesUsuario @Perfil varchar(5), @Usuario varchar(50), @Form int, @Nombre nvarchar(100) AS
+    DELETE m6Usuarios_Perfiles_Entorno WHERE idUsuario = @Usuario AND idPerfil = @Perfil AND idForm = @Form AND Nombre = @Nombre
+GO
+-- Records that the user opened that record of the form.
+CREATE PROCEDURE m6SetLastTop @Perfil varchar(5), @Usuario varchar(50), @Form int, @Código varchar(128) AS
+    INSERT m6LastTop (idPerfil, idUsuario, idForm, Código) VALUES (@Perfil, @Usuario, @Form, @Código)
+GO
+-- The code recorded last.
+CREATE PROCEDURE m6GetLast @Perfil varchar(5), @Usuario varchar(50), @Form int, @Ret varchar(max) OUTPUT AS
+    SELECT TOP 1 @Ret = Código FROM m6LastTop WHERE idPerfil = @Perfil AND idUsuario = @Usuario AND idForm = @Form ORDER BY auLastTop DESC
+GO
+-- The code recorded most often (the latest among equals).
+CREATE PROCEDURE m6GetTop @Perfil varchar(5), @Usuario varchar(50), @Form int, @Ret varchar(max) OUTPUT AS
+    SELECT TOP 1 @Ret = Código FROM m6LastTop WHERE idPerfil = @Perfil AND idUsuario = @Usuario AND idForm = @Form
+    GROUP BY Código ORDER BY count(*) DESC, max(auLastTop) DESC
+GO
+-- Locking takes the lock unless another user holds it: then @Usuario and @Fecha tell who and since when.
+-- Unlocking releases the caller's lock.
+CREATE PROCEDURE m6LockM6Form @Lock bit, @Clave varchar(20), @Código varchar(128), @m6User char(5), @Fecha datetime OUTPUT, @Usuario char(5) OUTPUT AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Fecha = NULL
+    SET @Usuario = NULL
+    IF @Lock = 1
+    BEGIN
+        SELECT @Usuario = m6User, @Fecha = Fecha FROM m6Locks WHERE Clave = @Clave AND Código = @Código AND m6User <> @m6User
+        IF @Fecha IS NULL
+        BEGIN
+            DELETE m6Locks WHERE Clave = @Clave AND Código = @Código
+            INSERT m6Locks (Clave, Código, m6User, Fecha) VALUES (@Clave, @Código, @m6User, GETDATE())
+        END
+    END
+    ELSE
+        DELETE m6Locks WHERE Clave = @Clave AND Código = @Código AND m6User = @m6User
+END
+GO
+
+-- Messages, tasks and audit ----------------------------------------------------------------
+
+-- Each user's copy of a message: received (ER 'R') or sent ('E'), pending (PL 'P') or read ('L').
+CREATE TABLE m6MensajesM6 (auMensaje int IDENTITY(1,1) PRIMARY KEY, m6User varchar(50) NOT NULL, ER char(1) NOT NULL, PL char(1) NOT NULL,
+    Usuario varchar(50) NOT NULL, Texto nvarchar(max), Fecha datetime NOT NULL DEFAULT (GETDATE()))
+-- Message texts by code and language.
+CREATE TABLE m6Mensajes (Código varchar(50) NOT NULL, idIdioma int NOT NULL, Mensaje nvarchar(max) NOT NULL, PRIMARY KEY (Código, idIdioma))
+CREATE TABLE m6TareasM6 (auTarea int IDENTITY(1,1) PRIMARY KEY, Usuario varchar(50) NOT NULL, Texto nvarchar(max), FechaHora datetime, Avisar bit NOT NULL DEFAULT 0)
+CREATE TABLE m6LogM6 (auLog int IDENTITY(1,1) PRIMARY KEY, Fecha datetime NOT NULL DEFAULT (GETDATE()), m6User varchar(50), Form int, LinkDB varchar(128),
+    ValorA nvarchar(max), ValorP nvarchar(max), VarSets nvarchar(max), NavList nvarchar(max), Código varchar(128), Acción varchar(50))
+CREATE TABLE m6LogPrintExport (auLog int IDENTITY(1,1) PRIMARY KEY, Fecha datetime NOT NULL DEFAULT (GETDATE()), Usuario varchar(50), Mail varchar(255),
+    Form int, ObjetoDB varchar(128), Registros int, Vars nvarchar(max), Filter nvarchar(max), Nav nvarchar(max))
+GO
+-- The text of the messages that tasks send, which MensajeM6Tarea moves to sent.
+INSERT m6Mensajes (Código, idIdioma, Mensaje) VALUES ('Tasks', 1, N'Tareas'), ('Tasks', 2, N'Tasks')
+GO
+-- @m6User sends @Texto to @Usuario: a sent copy for the one, a pending received copy for the other.
+CREATE PROCEDURE m6MensajesM6Envía @m6User varchar(50), @Usuario varchar(50), @Texto nvarchar(max) AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT m6MensajesM6 (m6User, ER, PL, Usuario, Texto) VALUES (@m6User, 'E', 'L', @Usuario, @Texto)
+    INSERT m6MensajesM6 (m6User, ER, PL, Usuario, Texto) VALUES (@Usuario, 'R', 'P', @m6User, @Texto)
+END
+GO
+CREATE PROCEDURE m6MensajesM6Usuario @m6User varchar(50), @ER char(1), @PL char(1) AS
+    SELECT auMensaje, Usuario, Texto, Fecha FROM m6MensajesM6 WHERE m6User = @m6User AND ER = @ER AND PL = @PL ORDER BY Fecha, auMensaje
+GO
+CREATE PROCEDURE m6Mensaje @Mensaje varchar(50), @m6Idioma int AS
+    SELECT Mensaje FROM m6Mensajes WHERE Código = @Mensaje AND idIdioma = @m6Idioma
+GO
+-- Moves to sent the user's received messages whose text is @Mensaje (the "Tasks" message).
+CREATE PROCEDURE m6MensajesM6Tarea @m6User varchar(50), @Mensaje nvarchar(max) AS
+    UPDATE m6MensajesM6 SET ER = 'E' WHERE m6User = @m6User AND ER = 'R' AND Texto = @Mensaje
+GO
+CREATE PROCEDURE m6TareaM6Crea @Usuario varchar(50), @Texto nvarchar(max), @FechaHora datetime, @Avisar bit AS
+    INSERT m6TareasM6 (Usuario, Texto, FechaHora, Avisar) VALUES (@Usuario, @Texto, @FechaHora, @Avisar)
+GO
+CREATE PROCEDURE m6LogM6Grava @m6User varchar(50), @Form int, @LinkDB varchar(128), @ValorA nvarchar(max), @ValorP nvarchar(max),
+    @VarSets nvarchar(max), @NavList nvarchar(max), @Código varchar(128), @Acción varchar(50) AS
+    INSERT m6LogM6 (m6User, Form, LinkDB, ValorA, ValorP, VarSets, NavList, Código, Acción)
+    VALUES (@m6User, @Form, @LinkDB, @ValorA, @ValorP, @VarSets, @NavList, @Código, @Acción)
+GO
+CREATE PROCEDURE m6SetLogPrintExport @Usuario varchar(50), @Mail varchar(255), @Form int, @ObjetoDB varchar(128), @Registros int,
+    @Vars nvarchar(max), @Filter nvarchar(max), @Nav nvarchar(max) AS
+    INSERT m6LogPrintExport (Usuario, Mail, Form, ObjetoDB, Registros, Vars, Filter, Nav) VALUES (@Usuario, @Mail, @Form, @ObjetoDB, @Registros, @Vars, @Filter, @Nav)
+GO
