@@ -10,6 +10,13 @@ Public Class ConexionTests
     End Sub
 
     <Fact>
+    Public Sub LaBaseM6SeDeduceDelNombreQueSePasa()
+        For Each sBDD As String In {App, M6, M6 & "_Standard"}
+            Assert.Equal(2, Datos.GetIdiomas(Server, "", sBDD).Count)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub HelpServerDevuelveElNombreDelServidorOElQueSeLePasa()
         Dim sSinServidor As String = "127.0.0.1," & PuertoLibre()
 

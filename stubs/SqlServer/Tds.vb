@@ -44,11 +44,8 @@ Friend Module TdsTypes
     End Function
 
     Public Function ToDate(v As Object) As Object
-        If TypeOf v Is String Then
-            Dim d As Date
-            If Date.TryParse(CStr(v), CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
-            Return DBNull.Value
-        End If
+        Dim d As Date
+        If TypeOf v Is String AndAlso Date.TryParse(CStr(v), CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
         Return DBNull.Value
     End Function
 
