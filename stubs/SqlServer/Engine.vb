@@ -145,7 +145,8 @@ Friend Module Engine
             Case "OPTION"
                 If oStmt.Toks.Count = 2 AndAlso oStmt.Toks(0).Upper = "NOCOUNT" Then oSession.NoCount = oStmt.Toks(1).Upper = "ON"
             Case "RETURN"
-                Throw New ReturnSignal With {.Value = If(oStmt.Toks.Count = 0, 0, CInt(Eval(oStmt.Toks, oCtx)))}
+                Dim oValue As Object = If(oStmt.Toks.Count = 0, DBNull.Value, Eval(oStmt.Toks, oCtx))
+                Throw New ReturnSignal With {.Value = If(IsDBNull(oValue), 0, CInt(oValue))}
             Case "RAISERROR"
                 Dim aArgs As List(Of Object) = oStmt.Items.Select(Function(a) Eval(a, oCtx)).ToList()
                 Dim sMsg As String = CStr(aArgs(0))
