@@ -183,6 +183,7 @@ Partial Public Module Datos
                 Catch ex As Exception
                 End Try
 
+                sqlCmd.Connection?.Dispose()
                 sqlCmd.Dispose()
             End Using
         End If

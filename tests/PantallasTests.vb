@@ -49,6 +49,12 @@ Public Class PantallasTests
         Assert.True(Assert.Single(o.MultiForms).VSplit)
         Assert.Equal("Resumen", Assert.Single(o.Dashboards).Label)
         Assert.Equal("Estado=1", Assert.Single(o.OpcionesUsuario).Filtro)
+        ' Each read of the button's picture gives its connection back, so reading again opens no more.
+        Dim nConexiones As Integer = ConexionesAbiertas()
+        For i As Integer = 1 To 3
+            Leer()
+        Next
+        Assert.InRange(ConexionesAbiertas(), 0, nConexiones)
     End Sub
 
     <Fact>

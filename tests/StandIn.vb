@@ -28,6 +28,13 @@ Public Module StandIn
         End Get
     End Property
 
+    ''' <summary>The client connections open to the stand-in now, those resting in a pool included.</summary>
+    Public Function ConexionesAbiertas() As Integer
+        Dim nPuerto As Integer = oServidor.Value.Port
+        Return NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(
+            Function(c) c.RemoteEndPoint.Port = nPuerto AndAlso c.State = NetworkInformation.TcpState.Established)
+    End Function
+
     Public Function PuertoLibre() As Integer
         Dim oListener As New TcpListener(IPAddress.Loopback, 0)
         oListener.Start()
