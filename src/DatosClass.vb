@@ -60,6 +60,8 @@ Partial Public Module Datos
         Dim dtDatos As DataTable
         Dim sqlDataAdapter As New SqlDataAdapter
         Dim oTable As New DataSet
+        ' A list read that fails leaves its table empty, so the profile comes without that list.
+        oTable.Tables.AddRange({New DataTable("Títulos"), New DataTable("Opciones"), New DataTable("Entorno")})
 
         Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
@@ -88,7 +90,7 @@ Partial Public Module Datos
                     sqlDataAdapter.SelectCommand = sqlCommand
                     sqlDataAdapter.Fill(oTable, "Datos")
                 Catch ex As Exception
-
+                    newPerfil = Nothing
                 End Try
                 sqlCommand.Dispose()
             End Using
@@ -201,9 +203,8 @@ Partial Public Module Datos
         ' Datos
         dtDatos = oTable.Tables("Datos")
 
-        ' If the Datos read failed, its exception was swallowed and there is no Datos table. The
-        ' check is then skipped and a default PerfilDatos goes on to the list loading below. Only
-        ' a Datos table with no rows turns the profile into Nothing.
+        ' If the Datos read failed, newPerfil is already Nothing and there is no Datos table. A
+        ' Datos table with no rows also turns the profile into Nothing.
         If Not IsNothing(dtDatos) Then
             If dtDatos.Rows.Count > 0 Then
                 With newPerfil

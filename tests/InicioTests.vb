@@ -31,6 +31,12 @@ Public Class InicioTests
         Assert.Equal(New Byte() {7, 7}, oOpcion.Imagen)
         Assert.Equal("Estado=1", Assert.Single(oPerfil.Entornos).Filtro)
         Assert.Null(Datos.LeerPerfil3(Server, "", App, "VEN", "ana", "otra", 1, "", "E1", "portal"))
+        ' A language past tinyint fails the titles' read alone: the profile comes without titles.
+        Dim oSinTitulos As Datos.PerfilDatos = Datos.LeerPerfil3(Server, "", App, "VEN", "ana", "clave", 256, "", "E1", "portal")
+        Assert.Empty(oSinTitulos.Titulos)
+        Assert.Equal("Pedidos", Assert.Single(oSinTitulos.Opciones).Descripcion)
+        ' When the profile itself can't be read (here a database without the m6 objects), there is no profile.
+        Assert.Null(Datos.LeerPerfil3(Server, "", App & "_Standard", "VEN", "ana", "clave", 1, "", "E1", "portal"))
     End Sub
 
     <Fact>
