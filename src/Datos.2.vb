@@ -36,6 +36,7 @@ Partial Public Module Datos
                                     Dim sField As String = p.ParameterName.Substring(1) '  Sin el @
 
                                     If sField = "m6TimeOut" Then
+                                        p.Value = CInt(Val(VariableGet(aVars, sField)))
                                         .CommandTimeout = p.Value
                                     Else
 

@@ -127,6 +127,7 @@ Partial Public Module Datos
                             ' "@Cliente" reads the variable "Cliente".
                             Dim sVar As String = sqlPar.ParameterName.Substring(1)
                             If sVar = "m6TimeOut" Then
+                                sqlPar.Value = CInt(Val(VariableGet(aVars, sVar)))
                                 .CommandTimeout = sqlPar.Value
                             Else
                                 Dim sValue As String = VariableGet(aVars, sVar)

@@ -37,9 +37,11 @@ Partial Public Module Datos
                                 ' Drops the leading "@" that DeriveParameters puts on every name,
                                 ' so "@IdCliente" is looked up in aVars as "IdCliente".
                                 Dim sP As String = SqlParam.ParameterName.Substring(1)
-                                ' A parameter named @m6TimeOut is never filled from aVars. It sets
-                                ' the command timeout instead, and it is not written to the log.
+                                ' A parameter named @m6TimeOut takes the m6TimeOut variable (0, no
+                                ' timeout, when there is none) and sets the command timeout with it.
+                                ' It is not written to the log.
                                 If sP = "m6TimeOut" Then
+                                    SqlParam.Value = CInt(Val(VariableGet(aVars, sP)))
                                     .CommandTimeout = CInt(SqlParam.Value)
                                 Else
                                     Dim sValor As String = VariableGet(aVars, sP)
@@ -317,9 +319,11 @@ Partial Public Module Datos
                                 ' Drops the leading "@" that DeriveParameters puts on every name,
                                 ' so "@IdCliente" is looked up in aVars as "IdCliente".
                                 Dim sP As String = SqlParam.ParameterName.Substring(1)
-                                ' A parameter named @m6TimeOut is never filled from aVars. It sets
-                                ' the command timeout instead, and it is not written to the log.
+                                ' A parameter named @m6TimeOut takes the m6TimeOut variable (0, no
+                                ' timeout, when there is none) and sets the command timeout with it.
+                                ' It is not written to the log.
                                 If sP = "m6TimeOut" Then
+                                    SqlParam.Value = CInt(Val(VariableGet(aVars, sP)))
                                     .CommandTimeout = CInt(SqlParam.Value)
                                 Else
                                     Dim sValor As String = VariableGet(aVars, sP)

@@ -60,6 +60,9 @@ Public Class ProcedimientosTests
         Assert.True(IsDBNull(oFila("Foto")))
         Assert.Equal("", o.Variable)
         Assert.Contains("@RETURN_VALUE = " & o.ReturnValue, o.Log)
+        ' The m6TimeOut variable is the command's timeout and goes to the procedure as its value.
+        Sql(App, "CREATE PROCEDURE pTimeOut @m6TimeOut int = 0 AS RETURN @m6TimeOut")
+        Assert.Equal(45, Datos.ActualizarBDD(App, Server, "", App, "pTimeOut", Vars("m6TimeOut", "45"), SinImagenes(), False).ReturnValue)
     End Sub
 
     <Fact>
