@@ -150,7 +150,7 @@ Partial Public Module Datos
                                 If Not IsDBNull(dr("LinkDB")) Then .LinkDB = Conversores.NStr(dr("LinkDB"))
                                 .LogChange = Conversores.NBool(dr("LogChange"))
                                 .NewLine = Conversores.NBool(dr("NewLine"))
-                                .Obligatorio = CBool(dr("Obligatorio"))
+                                .Obligatorio = Conversores.NBool(dr("Obligatorio"))
                                 .Orden = Conversores.NInt(dr("Orden"))
                                 .Parametros = Conversores.NStr(dr("Parámetros"))
                                 .SoloAlta = Conversores.NBool(dr("SoloAlta"))

@@ -131,7 +131,7 @@ Partial Public Module Datos
                                 If Not IsDBNull(dr("LinkDB")) Then .LinkDB = NStr(dr("LinkDB"))
                                 .LogChange = NBool(dr("LogChange"))
                                 .NewLine = NBool(dr("NewLine"))
-                                .Obligatorio = dr("Obligatorio")
+                                .Obligatorio = NBool(dr("Obligatorio"))
                                 .Orden = NInt(dr("Orden"))
                                 .Parametros = NStr(dr("Parámetros"))
                                 .SoloAlta = NBool(dr("SoloAlta"))
@@ -226,7 +226,7 @@ Partial Public Module Datos
                             End If
                             With oOpc
                                 .Defecto = dr("Defecto")
-                                .Descripcion = dr("Descripción")
+                                .Descripcion = NStr(dr("Descripción"))
                                 .Form = dr("idForm")
                                 .ID = dr("auOpción")
                                 .TipoForm = dr("idTipoForm")

@@ -101,7 +101,11 @@ Public Class PantallasTests
         Dim aControles As List(Of Datos.Control) = Datos.LeerFormControles(Server, "", App, nForm, 1, Perfil, "")
         Assert.Equal(3, aControles.Count)
         Assert.Equal("Buscar", Assert.Single(aControles(0).AccionesControl).Accion)
-        Dim oOpcion As Datos.Opcion = Assert.Single(Datos.LeerFormOpciones2(Server, "", App, nForm, 1, Perfil, "", "ana", "E1"))
+        ' An option whose label has no text comes with an empty description, and the options after it still come.
+        Sql(M6, "INSERT m6Opciones (idForm, idLabel) VALUES (@p0, 959); INSERT m6Forms_Opciones (idForm, idOpción, Orden) SELECT @p0, max(auOpción), 1 FROM m6Opciones", nForm)
+        Dim aOpciones As List(Of Datos.Opcion) = Datos.LeerFormOpciones2(Server, "", App, nForm, 1, Perfil, "", "ana", "E1")
+        Assert.Equal({"Lineas", ""}, aOpciones.Select(Function(p) p.Descripcion))
+        Dim oOpcion As Datos.Opcion = aOpciones(0)
         Assert.True(oOpcion.Defecto)
         Assert.Equal("H"c, oOpcion.TipoForm)
     End Sub
