@@ -140,7 +140,7 @@ Partial Public Module Datos
                             Next
 
                             If lLog Then
-                                oRes.Log = oRes.Log.Substring(0, oRes.Log.Length - 2) + vbCrLf
+                                oRes.Log = oRes.Log.Substring(0, oRes.Log.Length - 2).TrimEnd(","c) + vbCrLf
                             End If
                         End With
 

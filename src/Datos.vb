@@ -342,7 +342,7 @@ Partial Public Module Datos
                             End If
                         Next
                         If lLog Then
-                            sqlBDD.Log = sqlBDD.Log.Substring(0, sqlBDD.Log.Length - 2) & vbCrLf
+                            sqlBDD.Log = sqlBDD.Log.Substring(0, sqlBDD.Log.Length - 2).TrimEnd(","c) & vbCrLf
                         End If
                         .ExecuteNonQuery()
                         sqlBDD.ReturnValue = SqlCm.Parameters("@RETURN_VALUE").Value

@@ -242,7 +242,7 @@ Partial Public Module Datos
                             End If
                         Next
                         If lLog Then
-                            oDTO.Log = oDTO.Log.Substring(0, oDTO.Log.Length - 2) + vbCrLf
+                            oDTO.Log = oDTO.Log.Substring(0, oDTO.Log.Length - 2).TrimEnd(","c) + vbCrLf
                         End If
                         ' The procedure runs before @Ret is read. If reading @RETURN_VALUE or @Ret
                         ' then throws, the catch below sets MsgError even though the procedure has
@@ -524,7 +524,7 @@ Partial Public Module Datos
                             End If
                         Next
                         If lLog Then
-                            oDTO.Log = oDTO.Log.Substring(0, oDTO.Log.Length - 2) + vbCrLf
+                            oDTO.Log = oDTO.Log.Substring(0, oDTO.Log.Length - 2).TrimEnd(","c) + vbCrLf
                         End If
                         ' The procedure runs before @Ret is read. If reading @RETURN_VALUE or @Ret
                         ' then throws, the catch below sets MsgError even though the procedure has

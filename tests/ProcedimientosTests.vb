@@ -42,7 +42,7 @@ Public Class ProcedimientosTests
         Assert.Equal(20.0, CDbl(o.Table.Tables(0).Rows(0)("Importe")))
         Assert.Equal(1, CInt(o.Table.Tables(1).Rows(0)("Total")))
         Assert.Contains("@Cliente = 'Luis'," & vbCrLf, o.Log)
-        Assert.Contains("@Activo = 1," & vbCrLf, o.Log)
+        Assert.Contains("@Activo = 1" & vbCrLf, o.Log)
     End Sub
 
     <Fact>
