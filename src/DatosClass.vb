@@ -382,15 +382,15 @@ Partial Public Module Datos
                     sqlCommand.ExecuteNonQuery()
                     ' Unlocking always returns an empty string, and so does a lock call where the
                     ' procedure leaves @Fecha null. Otherwise the result is the @Usuario value, a
-                    ' line break, and @Fecha in the current culture's general date format. Any
-                    ' exception also yields the empty string.
+                    ' line break, and @Fecha in the current culture's general date format. An
+                    ' exception yields its message, so a failed call never reads as a lock taken.
                     If IsDBNull(sqlCommand.Parameters("@Fecha").Value) Or Not lLock Then
                         oReturn = ""
                     Else
                         oReturn = CStr(sqlCommand.Parameters("@Usuario").Value) & vbCrLf & Format(sqlCommand.Parameters("@Fecha").Value, "G")
                     End If
                 Catch ex As Exception
-
+                    oReturn = ex.Message
                 End Try
                 sqlConnection.Close()
                 sqlCommand.Dispose()
