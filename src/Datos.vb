@@ -381,8 +381,8 @@ Partial Public Module Datos
     End Function
     Public Function ADFSServer(ByVal sServer As String, ByVal sFailover As String, ByVal sBDD As String) As String
         ' This reads the "LDAPServer" entry from Params for the same server, failover and
-        ' database.
-        Return Params(sServer, sFailover, sBDD).Item("LDAPServer")
+        ' database, or "" when Params has no row.
+        Return NStr(Params(sServer, sFailover, sBDD)?.Item("LDAPServer"))
     End Function
     Public Function BorrarPerfilEntornoUsuario(ByVal sToken As String, ByVal sBDDLogin As String, ByVal sServer As String, ByVal sFailover As String, ByVal sBDD As String, ByVal nForm As Integer, ByVal sPerfil As String, ByVal sUser As String, ByVal sNombre As String) As Boolean
         Dim lOK As Boolean = True

@@ -59,6 +59,7 @@ Public Class InicioTests
         Assert.Equal("1.0", Datos.VersionStd(Server, "", App))
         Assert.Equal(1, CInt(Datos.Params(Server, "", App)("ID")))
         Assert.Equal("", Datos.ADFSServer(Server, "", App))
+        Assert.Equal("", Datos.ADFSServer(Server, "", App & "_Standard"))
     End Sub
 
     <Fact>
