@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Data.SqlClient
-Imports Dralefen.libMultilang
 
 Partial Public Module Datos
 

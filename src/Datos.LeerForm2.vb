@@ -1,6 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Runtime.CompilerServices
-Imports System.Runtime.InteropServices
 
 Partial Public Module Datos
 

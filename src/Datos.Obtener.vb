@@ -1,8 +1,4 @@
-Imports System.Data.Common
-Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports System.Data.SqlTypes
-Imports System.Environment
 Partial Public Module Datos
 #Region "Obtener"
     Public Function ObtenerOutputImageSP(sToken As String, sBDDLogin As String, sServer As String, sFailover As String, sBDD As String, sProcedure As String, aVars As List(Of Variable), lLog As Boolean) As DatosBDD

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Security.Cryptography
 
 
 Partial Public Module Datos
