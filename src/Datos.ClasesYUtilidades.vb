@@ -654,7 +654,7 @@ Partial Public Module Datos
                                 If String.IsNullOrEmpty(CStr(rs.Item("Descripción"))) Then
                                     sVersion = CStr(rs.Item("idVersión"))
                                 Else
-                                    sVersion = (Trim(CStr(rs.Item("Descripción"))) & " ").Split(CChar(" "))(0)
+                                    sVersion = (Trim(CStr(rs.Item("Descripción"))) & " ").Split(" "c)(0)
                                 End If
                             End If
                         End If

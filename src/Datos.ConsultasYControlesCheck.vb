@@ -11,7 +11,7 @@ Partial Public Module Datos
         Dim oRes As New DatosTable
         Dim oData As New DataSet
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, False)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, False)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Using da As New SqlClient.SqlDataAdapter(cmd)
@@ -56,18 +56,18 @@ Partial Public Module Datos
                                                     oRes.Log = oRes.Log + "NULL," + vbCrLf
                                                 End If
                                             Else
-                                                Dim byteArray() As Byte = New Byte(CInt(oMemStream.Length()) - 1) {}
+                                                Dim byteArray() As Byte = New Byte(oMemStream.Length - 1) {}
                                                 oMemStream.Position = 0
 
-                                                oMemStream.Read(byteArray, 0, CInt(oMemStream.Length))
+                                                oMemStream.Read(byteArray, 0, oMemStream.Length)
                                                 p.Value = IIf(oMemStream.Length = 0, DBNull.Value, byteArray)
 
                                                 If lLog Then
-                                                    oRes.Log = oRes.Log + "Byte(" + CInt(oMemStream.Length()).ToString() + ")," + vbCrLf
+                                                    oRes.Log = oRes.Log + "Byte(" + oMemStream.Length.ToString() + ")," + vbCrLf
                                                 End If
                                             End If
                                         Else
-                                            If String.IsNullOrEmpty(sValor.Trim()) = True Then
+                                            If String.IsNullOrEmpty(sValor.Trim()) Then
                                                 Select Case p.DbType
                                                     Case DbType.Int64, DbType.Int32, DbType.Int16, DbType.Byte, DbType.Boolean, DbType.Double, DbType.Single, DbType.Decimal, DbType.Currency
                                                         p.Value = 0
@@ -157,7 +157,6 @@ Partial Public Module Datos
                             oRes.Log = oRes.Log + "   (" + ex.Message + ")" + vbCrLf
                         End If
 
-                    Finally
                     End Try
                     da.Dispose()
                 End Using
@@ -179,7 +178,7 @@ Partial Public Module Datos
         Dim oRes As New DatosTable
         Dim oData As New DataSet
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, False)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, False)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Using da As New SqlClient.SqlDataAdapter(cmd)
@@ -214,7 +213,6 @@ Partial Public Module Datos
                             oRes.Log = oRes.Log + "   (" + ex.Message + ")" + vbCrLf
                         End If
 
-                    Finally
                     End Try
                     da.Dispose()
                 End Using
@@ -234,7 +232,7 @@ Partial Public Module Datos
 
     Public Sub EnviarMensajeM6(ByVal sToken As String, ByVal sBDDLogin As String, ByVal sServer As String, ByVal sFailover As String, ByVal sBDD As String, ByVal sUsuario As String, ByVal sUser As String, ByVal sTexto As String)
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, True)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, True)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Try
@@ -253,7 +251,6 @@ Partial Public Module Datos
                     End With
 
                 Catch ex As Exception
-                Finally
                 End Try
                 cnFC.Close()
                 cmd.Dispose()
@@ -269,7 +266,7 @@ Partial Public Module Datos
         Dim Listado As New List(Of FormControlsCheck)
         Dim Rows As New DataTable
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, True)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, True)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Using da As New SqlClient.SqlDataAdapter(cmd)
@@ -298,7 +295,6 @@ Partial Public Module Datos
                         End With
                         da.Fill(Rows)
                     Catch ex As Exception
-                    Finally
                     End Try
                 End Using
                 cnFC.Close()
@@ -324,7 +320,7 @@ Partial Public Module Datos
         Dim Listado As New List(Of FormControlsCheck)
         Dim Rows As New DataTable
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, True)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, True)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Using da As New SqlClient.SqlDataAdapter(cmd)
@@ -351,7 +347,6 @@ Partial Public Module Datos
                         End With
                         da.Fill(Rows)
                     Catch ex As Exception
-                    Finally
                     End Try
                 End Using
                 cnFC.Close()
@@ -378,7 +373,7 @@ Partial Public Module Datos
     Public Function GetFormInicial(sServer As String, sFailover As String, sBDD As String) As Integer
         Dim nForm As Integer = 0
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, True)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, True)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Try
@@ -398,7 +393,6 @@ Partial Public Module Datos
                         End If
                     End With
                 Catch ex As Exception
-                Finally
                 End Try
                 cnFC.Close()
                 cmd.Dispose()
@@ -411,7 +405,7 @@ Partial Public Module Datos
     Public Function GetFormLogks(sServer As String, sFailover As String, sBDD As String) As Integer
         Dim nForm As Integer = 0
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, True)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, True)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Try
@@ -431,7 +425,6 @@ Partial Public Module Datos
                         End If
                     End With
                 Catch ex As Exception
-                Finally
                 End Try
                 cnFC.Close()
                 cmd.Dispose()
@@ -444,7 +437,7 @@ Partial Public Module Datos
     Public Function GetFormMessages(sServer As String, sFailover As String, sBDD As String) As Integer
         Dim nForm As Integer = 0
 
-        Dim ConnectionString = Datos.Conecta(sServer, sFailover, sBDD, True)
+        Dim ConnectionString = Conecta(sServer, sFailover, sBDD, True)
         Using cnFC As New SqlClient.SqlConnection(ConnectionString)
             Using cmd As New SqlClient.SqlCommand()
                 Try
@@ -464,7 +457,6 @@ Partial Public Module Datos
                         End If
                     End With
                 Catch ex As Exception
-                Finally
                 End Try
                 cnFC.Close()
                 cmd.Dispose()

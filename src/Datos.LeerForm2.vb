@@ -11,7 +11,6 @@ Partial Public Module Datos
     Public Function LeerForm2(ByVal sServer As String, ByVal sFailover As String, ByVal sBDD As String, ByVal nForm As Integer, ByVal nIdioma As Integer, ByVal sPerfil As String, ByVal sUser As String, ByVal sModelo As String, ByVal sDescripcionPerfil As String, ByVal sEmpresa As String, ByVal aClaves As List(Of Clave)) As DatosForm
         Dim resultado As New DatosForm()
         Dim sConexión As String = Conecta(sServer, sFailover, sBDD, True)
-        Dim nDesp As Integer = 0
 
         ' Form 0 reads no form procedures. It lists each menu title followed directly by that
         ' title's options, as one flat list in that order.
@@ -75,8 +74,8 @@ Partial Public Module Datos
                     ' Each section has its own Try. A failure leaves that section's list filled
                     ' only up to the failing row, and the sections after it still run.
                     Try
-                        Dim dt As New DataTable      'DataTable
-                        With cmd                  'SqlCommand
+                        Dim dt As New DataTable
+                        With cmd
                             .Connection = oConexión
                             ' The first section opens the shared connection. Later sections find
                             ' it open and reuse it instead of reopening.
@@ -112,8 +111,8 @@ Partial Public Module Datos
             Using cmd As New SqlCommand
                 Using da As New SqlDataAdapter(cmd)
                     Try
-                        Dim dt As New DataTable      'DataTable
-                        With cmd                  'SqlCommand
+                        Dim dt As New DataTable
+                        With cmd
                             .Connection = oConexión
                             If .Connection.State <> ConnectionState.Open Then AbrirConexión(.Connection)
                             .CommandType = CommandType.StoredProcedure
@@ -176,8 +175,6 @@ Partial Public Module Datos
                                     ' CInt.
                                     If Not String.IsNullOrEmpty(sImage) Then .Imagen2 = GetImage(sServer, sFailover, sBDD, CInt(sImage))
                                 End If
-
-                                nDesp -= CInt(IIf(.Tipo = "m6Label", 1, 0))
                             End With
 
                             ' This runs one more query per control on the already open connection.
@@ -204,8 +201,8 @@ Partial Public Module Datos
             Using cmd As New SqlCommand
                 Using da As New SqlDataAdapter(cmd)
                     Try
-                        Dim dtO As New DataTable      'DataTable
-                        With cmd                  'SqlCommand
+                        Dim dtO As New DataTable
+                        With cmd
                             .Connection = oConexión
                             If .Connection.State <> ConnectionState.Open Then AbrirConexión(.Connection)
                             .CommandType = CommandType.StoredProcedure
@@ -253,8 +250,8 @@ Partial Public Module Datos
             Using cmd As New SqlCommand
                 Using da As New SqlDataAdapter(cmd)
                     Try
-                        Dim dtC As New DataTable      'DataTable
-                        With cmd                  'SqlCommand
+                        Dim dtC As New DataTable
+                        With cmd
                             .Connection = oConexión
                             If .Connection.State <> ConnectionState.Open Then AbrirConexión(.Connection)
                             .CommandType = CommandType.StoredProcedure
@@ -299,7 +296,7 @@ Partial Public Module Datos
                 Using da As New SqlDataAdapter(cmd)
                     Try
                         Dim dtM As New DataTable
-                        With cmd                  'SqlCommand
+                        With cmd
                             .Connection = oConexión
                             If .Connection.State <> ConnectionState.Open Then AbrirConexión(.Connection)
                             .CommandType = CommandType.StoredProcedure
@@ -342,8 +339,8 @@ Partial Public Module Datos
                 Using cmd As New SqlCommand
                     Using da As New SqlDataAdapter(cmd)
                         Try
-                            Dim dtD As New DataTable      'DataTable
-                            With cmd                  'SqlCommand
+                            Dim dtD As New DataTable
+                            With cmd
                                 .Connection = oConexión
                                 If .Connection.State <> ConnectionState.Open Then AbrirConexión(.Connection)
                                 .CommandType = CommandType.StoredProcedure
@@ -376,8 +373,8 @@ Partial Public Module Datos
             Using cmd As New SqlCommand
                 Using da As New SqlDataAdapter(cmd)
                     Try
-                        Dim dtO As New DataTable      'DataTable
-                        With cmd                  'SqlCommand
+                        Dim dtO As New DataTable
+                        With cmd
                             .Connection = oConexión
                             If .Connection.State <> ConnectionState.Open Then AbrirConexión(.Connection)
                             .CommandType = CommandType.StoredProcedure

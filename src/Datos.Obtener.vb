@@ -2,9 +2,8 @@ Imports System.Data.SqlClient
 Partial Public Module Datos
 #Region "Obtener"
     Public Function ObtenerOutputImageSP(sToken As String, sBDDLogin As String, sServer As String, sFailover As String, sBDD As String, sProcedure As String, aVars As List(Of Variable), lLog As Boolean) As DatosBDD
-        Dim Connect As String = Nothing
         Dim oDTO As New DatosBDD()
-        Connect = Conecta(sServer, sFailover, sBDD, False)
+        Dim Connect As String = Conecta(sServer, sFailover, sBDD, False)
         Using cnSql As New SqlConnection(Connect)
             Using cmSql As New SqlCommand
                 Try
@@ -284,9 +283,8 @@ Partial Public Module Datos
     End Function
 
     Public Function ObtenerOutputSP(sToken As String, sBDDLogin As String, sServer As String, sFailover As String, sBDD As String, sProcedure As String, aVars As List(Of Variable), lLog As Boolean) As DatosBDD
-        Dim Connect As String = Nothing
         Dim oDTO As New DatosBDD()
-        Connect = Conecta(sServer, sFailover, sBDD, False)
+        Dim Connect As String = Conecta(sServer, sFailover, sBDD, False)
         Using cnSql As New SqlConnection(Connect)
             Using cmSql As New SqlCommand
                 Try

@@ -17,9 +17,7 @@ Partial Public Module Datos
                         With sqlCommand
                             .Connection = sqlConnection
                             If .Connection.State <> ConnectionState.Open Then
-                                With sqlCommand
-                                    AbrirConexión(.Connection)
-                                End With
+                                AbrirConexión(.Connection)
                             End If
                             .CommandType = CommandType.StoredProcedure
                             .CommandText = "m6MensajesM6Usuario"
@@ -73,9 +71,7 @@ Partial Public Module Datos
                         ' The first block opens the shared connection. Later blocks find it
                         ' already open and reuse it, and only the Entorno block closes it.
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.StoredProcedure
                         .CommandText = "m6Perfil_Datos"
@@ -102,9 +98,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.Text
 
@@ -146,9 +140,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.StoredProcedure
                         .CommandText = "m6Perfil_Opciones"
@@ -172,9 +164,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.Text
                         .CommandText = "SELECT Nombre, Filtro, idForm FROM m6Usuarios_Perfiles_Entorno WHERE idUsuario=@Usuario AND idPerfil=@Perfil"
@@ -308,9 +298,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.Text
                         .CommandText = "SELECT TOP 1 idVersión, Fecha FROM m6Versión ORDER BY idVersión DESC"
@@ -358,9 +346,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.StoredProcedure
                         .CommandText = "m6LockM6Form"
@@ -410,9 +396,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.StoredProcedure
                         .CommandText = "m6LogM6Grava"
@@ -449,9 +433,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.StoredProcedure
                         .CommandText = "m6SetLogPrintExport"
@@ -509,9 +491,7 @@ Partial Public Module Datos
                     With sqlCommand
                         .Connection = sqlConnection
                         If .Connection.State <> ConnectionState.Open Then
-                            With sqlCommand
-                                AbrirConexión(.Connection)
-                            End With
+                            AbrirConexión(.Connection)
                         End If
                         .CommandType = CommandType.StoredProcedure
                         .CommandText = "m6MensajesM6Tarea"
