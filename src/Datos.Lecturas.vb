@@ -198,7 +198,7 @@ Partial Public Module Datos
     Private Function GetImage(sServer As String, sFailover As String, sBdd As String, sSP As String, nIdioma As Integer, sPerfil As String, sModelo As String, sUser As String, sEmpresa As String) As Byte()
 
         Dim sCn As String = Conecta(sServer, sFailover, sBdd, False)
-        Dim bImg As Integer = 0
+        Dim nImg As Integer = 0
 
         Using cn As New SqlConnection(sCn)
 
@@ -226,7 +226,7 @@ Partial Public Module Datos
                         .ExecuteNonQuery()
                         ' @RETURN_VALUE is the parameter DeriveParameters adds for the procedure's
                         ' RETURN status. It is only filled once ExecuteNonQuery has completed.
-                        bImg = CInt(sqlCmd.Parameters("@RETURN_VALUE").Value)
+                        nImg = CInt(sqlCmd.Parameters("@RETURN_VALUE").Value)
                     End With
                 Catch ex As Exception
                 End Try
@@ -239,7 +239,7 @@ Partial Public Module Datos
 
         ' This runs after both Using blocks have ended, so the first connection is released before
         ' the id overload opens its own.
-        Return GetImage(sServer, sFailover, sBdd, bImg)
+        Return GetImage(sServer, sFailover, sBdd, nImg)
 
     End Function
 
@@ -262,10 +262,10 @@ Partial Public Module Datos
                         idParam.Value = sPerfil
                         .Parameters.Add(idParam)
 
-                        Dim idParamForm As New SqlParameter("@Título", SqlDbType.Int)
-                        idParamForm.Direction = ParameterDirection.InputOutput
-                        idParamForm.Value = DBNull.Value
-                        .Parameters.Add(idParamForm)
+                        Dim idParamTitulo As New SqlParameter("@Título", SqlDbType.Int)
+                        idParamTitulo.Direction = ParameterDirection.InputOutput
+                        idParamTitulo.Value = DBNull.Value
+                        .Parameters.Add(idParamTitulo)
 
                         .ExecuteNonQuery()
 
@@ -453,7 +453,7 @@ Partial Public Module Datos
         If Not IsNothing(dt) Then
             For Each rw As DataRow In dt.Rows
 
-                Dim idColor As New ColorM With {
+                Dim oColor As New ColorM With {
                     .R = NByte(rw("R")),
                     .G = NByte(rw("G")),
                     .B = NByte(rw("B"))
@@ -463,11 +463,11 @@ Partial Public Module Datos
                 ' not one of the five keys below are ignored, and when a key appears twice the
                 ' later row wins.
                 Select Case sColor
-                    Case "Back1" : colores.Back1 = idColor
-                    Case "Back2" : colores.Back2 = idColor
-                    Case "Back3" : colores.Back3 = idColor
-                    Case "Back4" : colores.Back4 = idColor
-                    Case "Fore1" : colores.Fore1 = idColor
+                    Case "Back1" : colores.Back1 = oColor
+                    Case "Back2" : colores.Back2 = oColor
+                    Case "Back3" : colores.Back3 = oColor
+                    Case "Back4" : colores.Back4 = oColor
+                    Case "Fore1" : colores.Fore1 = oColor
                 End Select
             Next
         End If

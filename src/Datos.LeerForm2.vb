@@ -20,46 +20,46 @@ Partial Public Module Datos
                 .Tipo = " "c
                 .Titulo = sDescripcionPerfil
             End With
-            Using Opciones As DataTable = LeerIconosTitulos(sConexión, nIdioma, sPerfil)
-                For Each Opcion As DataRow In Opciones.Rows
-                    Dim oResultado2 As New Opcion()
+            Using dtTitulos As DataTable = LeerIconosTitulos(sConexión, nIdioma, sPerfil)
+                For Each drTitulo As DataRow In dtTitulos.Rows
+                    Dim oTitulo As New Opcion()
                     Dim aImagen As Byte() = Nothing
 
-                    If Not IsDBNull(Opcion("Imagen")) Then
-                        aImagen = CType(Opcion("Imagen"), Byte())
+                    If Not IsDBNull(drTitulo("Imagen")) Then
+                        aImagen = CType(drTitulo("Imagen"), Byte())
                     End If
 
-                    oResultado2.Descripcion = Conversores.NStr(Opcion("Título"))
-                    oResultado2.ID = Conversores.NInt(Opcion("auTítulo"))
-                    oResultado2.Imagen = aImagen
-                    resultado.Opciones.Add(oResultado2)
+                    oTitulo.Descripcion = Conversores.NStr(drTitulo("Título"))
+                    oTitulo.ID = Conversores.NInt(drTitulo("auTítulo"))
+                    oTitulo.Imagen = aImagen
+                    resultado.Opciones.Add(oTitulo)
 
-                    Using oOpciones As DataTable = LeerIconosOpciones(sConexión, nIdioma, sPerfil, sModelo, oResultado2.ID)
+                    Using oOpciones As DataTable = LeerIconosOpciones(sConexión, nIdioma, sPerfil, sModelo, oTitulo.ID)
                         For Each oOpcion As DataRow In oOpciones.Rows
-                            Dim oResultado3 As New Opcion()
-                            Dim aImagen3 As Byte() = Nothing
+                            Dim oResultado As New Opcion()
+                            Dim aImagenOpcion As Byte() = Nothing
 
                             ' A non-null SP means the icon is produced by that procedure through
                             ' GetImage, and any stored Imagen is ignored. The same rule applies to
                             ' form options below.
                             If IsDBNull(oOpcion("SP")) Then
                                 If Not IsDBNull(oOpcion("Imagen")) Then
-                                    aImagen3 = CType(oOpcion("Imagen"), Byte())
+                                    aImagenOpcion = CType(oOpcion("Imagen"), Byte())
                                 End If
                             Else
-                                aImagen3 = GetImage(sServer, sFailover, sBDD, Conversores.NStr(oOpcion("SP")), nIdioma, sPerfil, sModelo, sUser, sEmpresa)
+                                aImagenOpcion = GetImage(sServer, sFailover, sBDD, Conversores.NStr(oOpcion("SP")), nIdioma, sPerfil, sModelo, sUser, sEmpresa)
                             End If
 
-                            oResultado3.Descripcion = Conversores.NStr(oOpcion("Opción"))
-                            oResultado3.Form = Conversores.NInt(oOpcion("Form"))
-                            oResultado3.TipoForm = Conversores.NChar(oOpcion("Tipo"))
+                            oResultado.Descripcion = Conversores.NStr(oOpcion("Opción"))
+                            oResultado.Form = Conversores.NInt(oOpcion("Form"))
+                            oResultado.TipoForm = Conversores.NChar(oOpcion("Tipo"))
                             ' Each option takes the ID of the title it belongs to, so consumers
                             ' regroup the flat list by ID. Title entries and their options
                             ' therefore share the same ID.
-                            oResultado3.ID = oResultado2.ID
-                            oResultado3.VarVisible = Conversores.NStr(oOpcion("VarVisible"))
-                            oResultado3.Imagen = aImagen3
-                            resultado.Opciones.Add(oResultado3)
+                            oResultado.ID = oTitulo.ID
+                            oResultado.VarVisible = Conversores.NStr(oOpcion("VarVisible"))
+                            oResultado.Imagen = aImagenOpcion
+                            resultado.Opciones.Add(oResultado)
                         Next
                     End Using
                 Next

@@ -387,16 +387,16 @@ Partial Public Module Datos
                             .CommandText = IIf(sLT = "L", "m6GetLast", "m6GetTop")
                             ' Char(5) parameters keep only the first 5 characters when a longer
                             ' profile or user code is passed.
-                            Dim oParamSrv As System.Data.SqlClient.SqlParameter = New SqlParameter("@Perfil", SqlDbType.Char, 5) With {.Value = sPerfil}
-                            .Parameters.Add(oParamSrv)
-                            Dim oParamMemb As System.Data.SqlClient.SqlParameter = New SqlParameter("@Usuario", SqlDbType.Char, 5) With {.Value = sUser}
-                            .Parameters.Add(oParamMemb)
-                            Dim oParamScreen As System.Data.SqlClient.SqlParameter = New SqlParameter("@Form", SqlDbType.Int) With {.Value = nForm}
-                            .Parameters.Add(oParamScreen)
+                            Dim oParamPerfil As SqlParameter = New SqlParameter("@Perfil", SqlDbType.Char, 5) With {.Value = sPerfil}
+                            .Parameters.Add(oParamPerfil)
+                            Dim oParamUsuario As SqlParameter = New SqlParameter("@Usuario", SqlDbType.Char, 5) With {.Value = sUser}
+                            .Parameters.Add(oParamUsuario)
+                            Dim oParamForm As SqlParameter = New SqlParameter("@Form", SqlDbType.Int) With {.Value = nForm}
+                            .Parameters.Add(oParamForm)
                             ' Size -1 makes the parameter varchar(max), so the returned text is
                             ' not cut to a fixed length. DBNull is the input value the procedure
                             ' receives.
-                            Dim oParamRet As System.Data.SqlClient.SqlParameter = New SqlParameter("@Ret", SqlDbType.VarChar, -1) With {.Direction = ParameterDirection.InputOutput, .Value = DBNull.Value}
+                            Dim oParamRet As SqlParameter = New SqlParameter("@Ret", SqlDbType.VarChar, -1) With {.Direction = ParameterDirection.InputOutput, .Value = DBNull.Value}
                             .Parameters.Add(oParamRet)
                             .ExecuteNonQuery()
                             ' A NULL in @Ret cannot be converted to String, so this line throws.
