@@ -380,36 +380,36 @@ Partial Public Module Datos
     ''' entry is 3621.
     ''' </summary>
     Private Function TratarError(ByVal sServer As String, ByVal sFailover As String, ByVal sBDDLogin As String, ByVal ex As System.Exception, ByVal aVars As List(Of Datos.Variable)) As String
-        Dim SqlEx As String = ""
+        Dim sError As String = ""
         Dim nError As Integer = -1
         If TypeOf (ex) Is SqlException Then
             For Each e As SqlError In CType(ex, SqlException).Errors
                 ' Entries numbered 3621 are left out of both the text and nError.
                 If e.Number <> 3621 Then
-                    If Not String.IsNullOrEmpty(SqlEx) Then
-                        SqlEx &= vbCrLf
+                    If Not String.IsNullOrEmpty(sError) Then
+                        sError &= vbCrLf
                     End If
                     If nError = -1 Then
                         nError = e.Number
                     End If
-                    SqlEx &= "N:" & e.Number.ToString & "   "
-                    SqlEx &= "L:" & e.LineNumber.ToString & "   "
-                    SqlEx &= "P:" & e.Procedure & vbCrLf
-                    SqlEx &= e.Message & vbCrLf
+                    sError &= "N:" & e.Number.ToString & "   "
+                    sError &= "L:" & e.LineNumber.ToString & "   "
+                    sError &= "P:" & e.Procedure & vbCrLf
+                    sError &= e.Message & vbCrLf
                 End If
             Next
 
         Else
-            If Not String.IsNullOrEmpty(SqlEx) Then
-                SqlEx &= vbCrLf
+            If Not String.IsNullOrEmpty(sError) Then
+                sError &= vbCrLf
             End If
 
-            SqlEx &= "N:" & Err.Number.ToString & vbCrLf
-            SqlEx &= "P:" & Err.Source & vbCrLf
-            SqlEx &= Err.Description & vbCrLf
+            sError &= "N:" & Err.Number.ToString & vbCrLf
+            sError &= "P:" & Err.Source & vbCrLf
+            sError &= Err.Description & vbCrLf
             nError = Err.Number
         End If
-        Return TratarErrorIns(sServer, sFailover, sBDDLogin, SqlEx, aVars, nError)
+        Return TratarErrorIns(sServer, sFailover, sBDDLogin, sError, aVars, nError)
     End Function
 
     Private Function TratarErrorIns(ByVal sServer As String, ByVal sFailover As String, ByVal sBDDLogin As String, ByVal sError As String, ByVal aVars As List(Of Datos.Variable), ByVal nError As Integer) As String
@@ -600,14 +600,14 @@ Partial Public Module Datos
     ''' Returns the first stream registered under the name, or Nothing when none exists.
     ''' </summary>
     Private Function VariableImageGet(ByVal aVariablesImage As List(Of Datos.VariableImage), ByVal sNombre As String) As MemoryStream
-        Dim sValor As MemoryStream = Nothing
+        Dim stmValor As MemoryStream = Nothing
 
         For Each oVar As Datos.VariableImage In aVariablesImage.Where(Function(x) x.Nombre = sNombre)
-            sValor = oVar.Valor
+            stmValor = oVar.Valor
             Exit For
         Next
 
-        Return sValor
+        Return stmValor
     End Function
 
     ''' <summary>

@@ -31,15 +31,15 @@ Partial Public Module Datos
                             If SqlParam.Direction <> ParameterDirection.ReturnValue Then
                                 ' Drops the leading "@" that DeriveParameters puts on every name,
                                 ' so "@IdCliente" is looked up in aVars as "IdCliente".
-                                Dim sP As String = SqlParam.ParameterName.Substring(1)
+                                Dim sVar As String = SqlParam.ParameterName.Substring(1)
                                 ' A parameter named @m6TimeOut takes the m6TimeOut variable (0, no
                                 ' timeout, when there is none) and sets the command timeout with it.
                                 ' It is not written to the log.
-                                If sP = "m6TimeOut" Then
-                                    SqlParam.Value = CInt(Val(VariableGet(aVars, sP)))
+                                If sVar = "m6TimeOut" Then
+                                    SqlParam.Value = CInt(Val(VariableGet(aVars, sVar)))
                                     .CommandTimeout = CInt(SqlParam.Value)
                                 Else
-                                    Dim sValor As String = VariableGet(aVars, sP)
+                                    Dim sValor As String = VariableGet(aVars, sVar)
                                     If lLog Then
                                         oDTO.Log += "   " & SqlParam.ParameterName & " = "
                                     End If
@@ -312,15 +312,15 @@ Partial Public Module Datos
                             If SqlParam.Direction <> ParameterDirection.ReturnValue Then
                                 ' Drops the leading "@" that DeriveParameters puts on every name,
                                 ' so "@IdCliente" is looked up in aVars as "IdCliente".
-                                Dim sP As String = SqlParam.ParameterName.Substring(1)
+                                Dim sVar As String = SqlParam.ParameterName.Substring(1)
                                 ' A parameter named @m6TimeOut takes the m6TimeOut variable (0, no
                                 ' timeout, when there is none) and sets the command timeout with it.
                                 ' It is not written to the log.
-                                If sP = "m6TimeOut" Then
-                                    SqlParam.Value = CInt(Val(VariableGet(aVars, sP)))
+                                If sVar = "m6TimeOut" Then
+                                    SqlParam.Value = CInt(Val(VariableGet(aVars, sVar)))
                                     .CommandTimeout = CInt(SqlParam.Value)
                                 Else
-                                    Dim sValor As String = VariableGet(aVars, sP)
+                                    Dim sValor As String = VariableGet(aVars, sVar)
                                     If lLog Then
                                         oDTO.Log += "   " & SqlParam.ParameterName & " = "
                                     End If

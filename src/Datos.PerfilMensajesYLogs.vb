@@ -8,9 +8,9 @@ Partial Public Module Datos
         Dim newDatos As New DatosTable
         Dim oTable As New DataSet
 
-        Dim connection As String = Conecta(sServer, sFailover, sBDD, True)
+        Dim sCn As String = Conecta(sServer, sFailover, sBDD, True)
 
-        Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
+        Using sqlConnection As New System.Data.SqlClient.SqlConnection(sCn)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
                 Using sqlDataAdapter As New System.Data.SqlClient.SqlDataAdapter(sqlCommand)
                     Try
@@ -54,14 +54,14 @@ Partial Public Module Datos
     ''' </summary>
     Public Function LeerPerfil3(sServer As String, sFailover As String, sBDD As String, sPerfil As String, sUsuario As String, sPassword As String, nIdioma As Integer, sModelo As String, sEmpresa As String, m6User As String) As PerfilDatos
         Dim newPerfil As New PerfilDatos
-        Dim connection As String = Conecta(sServer, sFailover, sBDD, True)
+        Dim sCn As String = Conecta(sServer, sFailover, sBDD, True)
         Dim dtDatos As DataTable
         Dim sqlDataAdapter As New SqlDataAdapter
         Dim oTable As New DataSet
         ' A list read that fails leaves its table empty, so the profile comes without that list.
         oTable.Tables.AddRange({New DataTable("Títulos"), New DataTable("Opciones"), New DataTable("Entorno")})
 
-        Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
+        Using sqlConnection As New System.Data.SqlClient.SqlConnection(sCn)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
 
                 ' Leer datos
@@ -288,10 +288,10 @@ Partial Public Module Datos
     ''' <param name="sServer">Server del perfil del login</param>
     ''' <param name="sBDD">BDD del perfil del login</param>
     Public Function LeerVersion(sServer As String, sFailover As String, sBDD As String) As String
-        Dim connection As String = Conecta(sServer, sFailover, sBDD, True)
+        Dim sCn As String = Conecta(sServer, sFailover, sBDD, True)
         Dim sVersion As String = "?"
 
-        Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
+        Using sqlConnection As New System.Data.SqlClient.SqlConnection(sCn)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
                 Try
                     Dim sqlDataReader As SqlDataReader
@@ -338,9 +338,9 @@ Partial Public Module Datos
     ''' <param name="sCódigo">Código del form (a.k.a. Key)</param>
     ''' <param name="sUser">Identificador del usuario que lo realiza</param>
     Public Function LockM6Form(sToken As String, sBDDLogin As String, sServer As String, sFailover As String, sBDD As String, lLock As Boolean, sClave As String, sCódigo As String, sUser As String) As String
-        Dim oReturn As String = ""
-        Dim connection As String = Conecta(sServer, sFailover, sBDD, True)
-        Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
+        Dim sReturn As String = ""
+        Dim sCn As String = Conecta(sServer, sFailover, sBDD, True)
+        Using sqlConnection As New System.Data.SqlClient.SqlConnection(sCn)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
                 Try
                     With sqlCommand
@@ -371,26 +371,26 @@ Partial Public Module Datos
                     ' line break, and @Fecha in the current culture's general date format. An
                     ' exception yields its message, so a failed call never reads as a lock taken.
                     If IsDBNull(sqlCommand.Parameters("@Fecha").Value) Or Not lLock Then
-                        oReturn = ""
+                        sReturn = ""
                     Else
-                        oReturn = CStr(sqlCommand.Parameters("@Usuario").Value) & vbCrLf & Format(sqlCommand.Parameters("@Fecha").Value, "G")
+                        sReturn = CStr(sqlCommand.Parameters("@Usuario").Value) & vbCrLf & Format(sqlCommand.Parameters("@Fecha").Value, "G")
                     End If
                 Catch ex As Exception
-                    oReturn = ex.Message
+                    sReturn = ex.Message
                 End Try
                 sqlConnection.Close()
                 sqlCommand.Dispose()
             End Using
             sqlConnection.Dispose()
         End Using
-        Return oReturn
+        Return sReturn
     End Function
 #End Region
 
 #Region "Log de eventos"
     Public Sub LogM6(sToken As String, sBDDLogin As String, sServer As String, sFailover As String, sBDD As String, sUser As String, sLinkDB As String, nForm As Integer, sValorA As String, sValorP As String, sVarSets As String, sNavList As String, sCodigo As String, sAccion As String)
-        Dim connection As String = Conecta(sServer, sFailover, sBDD, True)
-        Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
+        Dim sCn As String = Conecta(sServer, sFailover, sBDD, True)
+        Using sqlConnection As New System.Data.SqlClient.SqlConnection(sCn)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
                 Try
                     With sqlCommand
@@ -426,8 +426,8 @@ Partial Public Module Datos
     End Sub
 
     Public Sub LogPrintExport(sToken As String, sBDDLogin As String, sServer As String, sFailover As String, sBDD As String, sUser As String, sMail As String, nForm As Integer, sObjetoDB As String, nRegs As Integer, sVars As String, sFilter As String, sNav As String)
-        Dim connection As String = Conecta(sServer, sFailover, sBDD, True)
-        Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
+        Dim sCn As String = Conecta(sServer, sFailover, sBDD, True)
+        Using sqlConnection As New System.Data.SqlClient.SqlConnection(sCn)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
                 Try
                     With sqlCommand
@@ -483,9 +483,9 @@ Partial Public Module Datos
     ''' <param name="sBDD">BDD a la que tenemos que conectar, la del usuario</param>
     ''' <param name="sUser">Identificador del usuario que lo realiza</param>
     Public Sub MensajeM6Tarea(sBDDLogin As String, sServer As String, sFailover As String, sBDD As String, sUser As String)
-        Dim connection As String = Conecta(sServer, sFailover, sBDD, True)
+        Dim sCn As String = Conecta(sServer, sFailover, sBDD, True)
 
-        Using sqlConnection As New System.Data.SqlClient.SqlConnection(connection)
+        Using sqlConnection As New System.Data.SqlClient.SqlConnection(sCn)
             Using sqlCommand As New System.Data.SqlClient.SqlCommand
                 Try
                     With sqlCommand
